@@ -257,8 +257,10 @@ Friend Class ExportAdditionalDataSQL
         dtCheckLevel = dbUtil.List(strSQL, objCnn)
 
         VATableType = "V"
-        If dtCheckLevel.Rows(0)("DisplayReceiptVATableType") = 2 Then
-            VATableType = "E"
+        If dtCheckLevel.Rows.Count <> 0 Then
+            If dtCheckLevel.Rows(0)("DisplayReceiptVATableType") = 2 Then
+                VATableType = "E"
+            End If
         End If
         grossSale = 0
 
@@ -291,8 +293,10 @@ Friend Class ExportAdditionalDataSQL
             If dtSaleData.Rows(i)("TransactionKey") <> strTransactionKey Then
                 rowResult = dtOutput.NewRow
 
-                ' OutletNo is the ProductLevelCode of the row matched by shopID.
-                rowResult("OutletNo") = dtCheckLevel.Rows(0)("ProductLevelCode")
+                ' OutletNo is the ProductLevelCode of the row matched by shopID, left empty with no such row.
+                If dtCheckLevel.Rows.Count <> 0 Then
+                    rowResult("OutletNo") = dtCheckLevel.Rows(0)("ProductLevelCode")
+                End If
                 rowResult("SaleDate") = saleDate.Date
                 rowResult("Guest") = dtSaleData.Rows(i)("TotalCustomer")
                 totalSale = 0
@@ -313,7 +317,7 @@ Friend Class ExportAdditionalDataSQL
 
                             totalSale += fieldPrice
                             discount += rowFounds(k)("TotalDiscount")
-                            If totalSale <> 0 Then
+                            If fieldPrice <> 0 Then
                                 rowResult("GroupCode_" & dtColumnData.Rows(j)("ProductGroupCode")) = Format(fieldPrice, "##,##0.00")
                             Else
                                 rowResult("GroupCode_" & dtColumnData.Rows(j)("ProductGroupCode")) = "-"
@@ -350,7 +354,11 @@ Friend Class ExportAdditionalDataSQL
                     rowResult("VATable") = Format(dtSaleData.Rows(i)("TransactionVATable"), "##,##0.00")
                     rowResult("VAT") = Format(dtSaleData.Rows(i)("TransactionVAT"), "##,##0.00")
                     rowResult("GrossSale") = Format(totalSale + dtSaleData.Rows(i)("ServiceCharge") + dtSaleData.Rows(i)("ServiceChargeVAT") - discount, "##,##0.00")
-                    rowResult("AvgHead") = Format((totalSale + dtSaleData.Rows(i)("ServiceCharge") + dtSaleData.Rows(i)("ServiceChargeVAT") - discount) / dtSaleData.Rows(i)("TotalCustomer"), "##,##0.00")
+                    If dtSaleData.Rows(i)("TotalCustomer") <> 0 Then
+                        rowResult("AvgHead") = Format((totalSale + dtSaleData.Rows(i)("ServiceCharge") + dtSaleData.Rows(i)("ServiceChargeVAT") - discount) / dtSaleData.Rows(i)("TotalCustomer"), "##,##0.00")
+                    Else
+                        rowResult("AvgHead") = "-"
+                    End If
 
                     grossSale = (totalSale + dtSaleData.Rows(i)("ServiceCharge") + dtSaleData.Rows(i)("ServiceChargeVAT")) - discount
                 Else
@@ -374,7 +382,11 @@ Friend Class ExportAdditionalDataSQL
                     rowResult("VATable") = Format(dtSaleData.Rows(i)("TransactionVATable") - dtSaleData.Rows(i)("TransactionVAT"), "##,##0.00")
                     rowResult("VAT") = Format(dtSaleData.Rows(i)("TransactionVAT"), "##,##0.00")
                     rowResult("GrossSale") = Format(totalSale + dtSaleData.Rows(i)("ServiceCharge") - discount + dtSaleData.Rows(i)("TransactionVAT"), "##,##0.00")
-                    rowResult("AvgHead") = Format((totalSale + dtSaleData.Rows(i)("ServiceCharge") - discount) / dtSaleData.Rows(i)("TotalCustomer"), "##,##0.00")
+                    If dtSaleData.Rows(i)("TotalCustomer") <> 0 Then
+                        rowResult("AvgHead") = Format((totalSale + dtSaleData.Rows(i)("ServiceCharge") - discount) / dtSaleData.Rows(i)("TotalCustomer"), "##,##0.00")
+                    Else
+                        rowResult("AvgHead") = "-"
+                    End If
 
                     grossSale = (totalSale + dtSaleData.Rows(i)("ServiceCharge") - discount) + dtSaleData.Rows(i)("TransactionVAT")
                 End If

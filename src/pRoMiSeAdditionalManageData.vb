@@ -62,9 +62,8 @@ Public Class pRoMiSeAdditionalManageData
             renameMelvilorDataOutputTable = ""
         End If
 
-        If dsUpdate.Tables.Contains("ProductLevel") Then
-            ' Only the first row is read, so ProductLevel must hold at least one row when present;
-            ' an empty table throws here.
+        If dsUpdate.Tables.Contains("ProductLevel") AndAlso dsUpdate.Tables("ProductLevel").Rows.Count <> 0 Then
+            ' Only the first row is read; an empty table counts as no table.
             transProductLevelID = dsUpdate.Tables("ProductLevel").Rows(0)("ProductLevelID")
             transProductLevelCode = dsUpdate.Tables("ProductLevel").Rows(0)("ProductLevelCode")
         Else
@@ -149,7 +148,7 @@ Public Class pRoMiSeAdditionalManageData
             renameMelvilorDataOutputTable = ""
         End If
 
-        If dsUpdate.Tables.Contains("ProductLevel") Then
+        If dsUpdate.Tables.Contains("ProductLevel") AndAlso dsUpdate.Tables("ProductLevel").Rows.Count <> 0 Then
             transProductLevelID = dsUpdate.Tables("ProductLevel").Rows(0)("ProductLevelID")
             transProductLevelCode = dsUpdate.Tables("ProductLevel").Rows(0)("ProductLevelCode")
         Else
@@ -173,13 +172,19 @@ Public Class pRoMiSeAdditionalManageData
                                                                                                 , dsUpdate, resultText) Then
             ' The caller's message is kept after a fixed prefix.
             resultText = "Import Daily Sale Failed. :" & resultText
+            ' The original names are restored on failure too.
+            If renameMelvilorProductLevelTable <> "" Then
+                dsUpdate.Tables("ProductLevel").TableName = renameMelvilorProductLevelTable
+            End If
+            If renameMelvilorDataOutputTable <> "" Then
+                dsUpdate.Tables("DataOutput").TableName = renameMelvilorDataOutputTable
+            End If
             Return False
         End If
 
         '--------------------------------------------------------------
         '-------------- Rename Melvilor ProductLevel Table --------------
         If renameMelvilorProductLevelTable <> "" Then
-            ' This runs only after a successful import.
             dsUpdate.Tables("ProductLevel").TableName = renameMelvilorProductLevelTable
         End If
 

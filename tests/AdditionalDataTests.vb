@@ -107,20 +107,40 @@ Public Class AdditionalDataTests
     Public Sub ExportWithVATExcludedTakesVATOutOfRetailPriceAndAddsItToGrossSale()
         dbUtil.sqlExecute("INSERT INTO ProductLevel VALUES (3,'S003',2)", conn)
         AddSale(5, 3, "2026-12-05", 1, 107, 7, 10, 0.7D, {1000, 120, 107, 13})
+        AddSale(6, 3, "2026-12-06", 0, 107, 7, 0, 0, {1000, 107, 107, 0})
 
-        Dim output As DataTable = Export(3, "'2026-12-05'", "'2026-12-06'").Tables("MelvilorDataOutput")
+        Dim output As DataTable = Export(3, "'2026-12-05'", "'2026-12-07'").Tables("MelvilorDataOutput")
 
         ' 107 * 100 / 107 + (120 - 107) = 113; the service charge leaves out its VAT.
         Assert.Equal("1|113.00|13.00|100.00|10.00|110.00|100.00|7.00|117.00|110.00", Cells(output.Rows(0)))
+        ' A day with no customers has no average a head.
+        Assert.Equal("0|100.00|0.00|100.00|0.00|100.00|100.00|7.00|107.00|-", Cells(output.Rows(1)))
     End Sub
 
     <Fact>
-    Public Sub ExportOfAShopWithNoProductLevelReturnsFalseWithTheException()
-        AddSale(6, 9, "2026-12-05", 1, 50, 3, 0, 0, {1000, 50, 50, 0})
+    Public Sub ExportOfAllShopsWithNoProductLevelRowLeavesOutletNoEmptyAndImports()
+        AddSale(6, 1, "2026-12-05", 1, 50, 3, 0, 0, {1000, 50, 50, 0})
+        AddSale(7, 2, "2026-12-05", 1, 30, 2, 0, 0, {2000, 30, 30, 0})
+        AddSale(8, 2, "2026-12-06", 0, 20, 1, 0, 0, {2000, 20, 20, 0})
+
+        Dim ds As DataSet = Export(0, "'2026-12-05'", "'2026-12-07'")
+        Dim output As DataTable = ds.Tables("MelvilorDataOutput")
+
+        Assert.Equal(0, ds.Tables("MelvilorProductLevel").Rows.Count)
+        Assert.True(IsDBNull(output.Rows(0)("OutletNo")))
+        Assert.Equal("2|30.00|50.00|0.00|80.00|0.00|80.00|80.00|5.00|80.00|40.00", Cells(output.Rows(0)))
+        Assert.Equal("0|20.00|-|0.00|20.00|0.00|20.00|20.00|1.00|20.00|-", Cells(output.Rows(1)))
+        ' The import takes the empty product level table as none.
+        Dim resultText As String = Nothing
+        Assert.True(Import(ds, resultText), resultText)
+    End Sub
+
+    <Fact>
+    Public Sub ExportOnAnErrorReturnsFalseWithTheException()
         Dim resultText As String = ""
 
-        Assert.False(pRoMiSeAdditionalManageData.ExportAdditionalDataToDataSet(dbUtil, conn, 0, 9, 9, "'2026-12-05'", "'2026-12-06'", New DataSet, resultText))
-        Assert.Contains("IndexOutOfRangeException", resultText)
+        Assert.False(pRoMiSeAdditionalManageData.ExportAdditionalDataToDataSet(dbUtil, conn, 0, 1, 1, "not_a_date", "'2026-12-06'", New DataSet, resultText))
+        Assert.Contains("MySqlException", resultText)
     End Sub
 
     <Fact>
