@@ -1,4 +1,3 @@
-Imports System.Text
 Imports MySql.Data.MySqlClient
 Imports POSMySQL.POSControl
 
@@ -218,7 +217,6 @@ Friend Class ExportAdditionalDataSQL
         Dim recordFound As Boolean
         Dim dtCheckLevel As DataTable
         Dim strSQL, VATableType As String
-        Dim strResultFormat As New StringBuilder
 
         netVatable = 0
         netVAT = 0
