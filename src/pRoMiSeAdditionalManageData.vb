@@ -131,6 +131,7 @@ Public Class pRoMiSeAdditionalManageData
         Dim transProductLevelCode As String
         Dim transStartDate, transEndDate As Date
         Dim renameMelvilorProductLevelTable, renameMelvilorDataOutputTable As String
+        Dim imported As Boolean
 
         If dsUpdate.Tables.Contains("MelvilorProductLevel") And Not dsUpdate.Tables.Contains("ProductLevel") Then
             ' The web service import reads ProductLevel and DataOutput, so the renaming must
@@ -165,22 +166,11 @@ Public Class pRoMiSeAdditionalManageData
         End If
 
         '---------------- Prepare Data ----------------
-        If Not MelvilorImportWebSale.POSMelvilorImportWebSale.ImportMelvilorWebSaleDataFromWebService(transDBUtil, transConn, dbTrans _
+        imported = MelvilorImportWebSale.POSMelvilorImportWebSale.ImportMelvilorWebSaleDataFromWebService(transDBUtil, transConn, dbTrans _
                                                                                                 , transProductLevelID, transProductLevelCode _
                                                                                                 , transStartDate, transEndDate _
                                                                                                 , updateDate _
-                                                                                                , dsUpdate, resultText) Then
-            ' The caller's message is kept after a fixed prefix.
-            resultText = "Import Daily Sale Failed. :" & resultText
-            ' The original names are restored on failure too.
-            If renameMelvilorProductLevelTable <> "" Then
-                dsUpdate.Tables("ProductLevel").TableName = renameMelvilorProductLevelTable
-            End If
-            If renameMelvilorDataOutputTable <> "" Then
-                dsUpdate.Tables("DataOutput").TableName = renameMelvilorDataOutputTable
-            End If
-            Return False
-        End If
+                                                                                                , dsUpdate, resultText)
 
         '--------------------------------------------------------------
         '-------------- Rename Melvilor ProductLevel Table --------------
@@ -191,6 +181,13 @@ Public Class pRoMiSeAdditionalManageData
         '-------------- Rename Melvilor DataOutput Table --------------
         If renameMelvilorDataOutputTable <> "" Then
             dsUpdate.Tables("DataOutput").TableName = renameMelvilorDataOutputTable
+        End If
+
+        ' The names are restored above whether or not the import succeeded.
+        If Not imported Then
+            ' The caller's message is kept after a fixed prefix.
+            resultText = "Import Daily Sale Failed. :" & resultText
+            Return False
         End If
 
         resultText = ""
